@@ -4,6 +4,15 @@ Module ConsoleMain
 
 	Dim dispatcher As AlertDispatcherLib.AlertDispatcher
 
+	Public Sub Main()
+		dispatcher = New AlertDispatcher()
+		AddHandler dispatcher.DebugLog, AddressOf OnDebugLog
+		AddHandler dispatcher.ConnectedServer, AddressOf OnConnectedServer
+		AddHandler dispatcher.DisconnectedServer, AddressOf OnDisconnectedServer
+		AddHandler dispatcher.MessageUpdate, AddressOf OnMessageUpdate
+		MainMenu()
+	End Sub
+
 	Public Sub OnDebugLog(ByVal Message)
 		Console.WriteLine(Message)
 	End Sub

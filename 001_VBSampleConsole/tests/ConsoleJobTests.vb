@@ -6,6 +6,13 @@ Public Class ConsoleJobTests
 		Run.Type("secret" & vbCr, "[3] - Set API Paraphrase")
 	End Sub
 
+	' From the Send SMS menu: [2], a number and a text; returns what is printed up to the menu again.
+	Private Shared Function SendSms(ByVal Run As ConsoleRun) As String
+		Run.Type("2", "Enter Phone Number: ")
+		Run.Type("5551234" & vbCr, "Enter Message Text: ")
+		Return Run.Type("Hello there" & vbCr, "[2] - Send SMS")
+	End Function
+
 	<Fact>
 	Public Sub SetParaphraseThenCheckServerConnects()
 		Using Run As New ConsoleRun()
@@ -21,9 +28,7 @@ Public Class ConsoleJobTests
 		Using Run As New ConsoleRun()
 			SetParaphrase(Run)
 			Run.Type("1", "[2] - Send SMS")
-			Run.Type("2", "Enter Phone Number: ")
-			Run.Type("5551234" & vbCr, "Enter Message Text: ")
-			Dim Printed As String = Run.Type("Hello there" & vbCr, "[2] - Send SMS")
+			Dim Printed As String = SendSms(Run)
 			Assert.Contains(" >> Message Status | PhoneNumber = 5551234 | Text = Hello there", Printed)
 			Assert.Contains("Result = OK", Printed)
 			Dim TrackingID As String = Regex.Match(Printed, "TrackingID = (\S*)").Groups(1).Value
@@ -52,9 +57,7 @@ Public Class ConsoleJobTests
 		Using Run As New ConsoleRun()
 			Run.Type("1", "[2] - Send SMS")
 			Run.Type("1", ">> Disconnected")
-			Run.Type("2", "Enter Phone Number: ")
-			Run.Type("5551234" & vbCr, "Enter Message Text: ")
-			Dim Printed As String = Run.Type("Hello there" & vbCr, "[2] - Send SMS")
+			Dim Printed As String = SendSms(Run)
 			Dim Result As String = Regex.Match(Printed, "Result = (.*)").Groups(1).Value.Trim()
 			Assert.NotEmpty(Result)
 			Assert.NotEqual("OK", Result)

@@ -12,12 +12,10 @@ namespace AlertDispatcherLib
         /// </summary>
         void Init()
         {
-            System.Runtime.InteropServices.ComTypes.IConnectionPoint tmp = null;
-            // These 16 bytes are the interface identifier passed to FindConnectionPoint to select
-            // the event interface's connection point.
-            System.Guid g = new System.Guid(new byte[16]{235,129,244,189,163,4,25,64,162,172,145,229,161,14,240,218});
-            m_ConnectionPointContainer.FindConnectionPoint(ref g, out tmp);
-            m_ConnectionPoint = (System.Runtime.InteropServices.ComTypes.IConnectionPoint)tmp;
+            // The event interface's identifier, passed to FindConnectionPoint to select its
+            // connection point.
+            System.Guid g = typeof(IAlertDispatcherEvents).GUID;
+            m_ConnectionPointContainer.FindConnectionPoint(ref g, out m_ConnectionPoint);
             m_aEventSinkHelpers = new System.Collections.ArrayList();
         }
 

@@ -27,11 +27,9 @@ namespace AlertDispatcherLib
             try {
                 if (m_ConnectionPoint == null) Init();
                 IAlertDispatcherEvents_SinkHelper sinkHelper = new IAlertDispatcherEvents_SinkHelper();
-                int cookie = 0;
                 // Every subscription gets its own sink and its own Advise cookie, even for one
                 // handler added twice. If Advise throws, nothing is added to the list.
-                m_ConnectionPoint.Advise(sinkHelper, out cookie);
-                sinkHelper.m_dwCookie = cookie;
+                m_ConnectionPoint.Advise(sinkHelper, out sinkHelper.m_dwCookie);
                 sinkHelper.m_DebugLogDelegate = handler;
                 // The list entry keeps the cookie so the matching remove call can Unadvise exactly
                 // this sink.
@@ -83,9 +81,7 @@ namespace AlertDispatcherLib
             try {
                 if (m_ConnectionPoint == null) Init();
                 IAlertDispatcherEvents_SinkHelper sinkHelper = new IAlertDispatcherEvents_SinkHelper();
-                int cookie = 0;
-                m_ConnectionPoint.Advise(sinkHelper, out cookie);
-                sinkHelper.m_dwCookie = cookie;
+                m_ConnectionPoint.Advise(sinkHelper, out sinkHelper.m_dwCookie);
                 sinkHelper.m_ConnectedServerDelegate = handler;
                 m_aEventSinkHelpers.Add(sinkHelper);
             }
@@ -126,9 +122,7 @@ namespace AlertDispatcherLib
             try {
                 if (m_ConnectionPoint == null) Init();
                 IAlertDispatcherEvents_SinkHelper sinkHelper = new IAlertDispatcherEvents_SinkHelper();
-                int cookie = 0;
-                m_ConnectionPoint.Advise(sinkHelper, out cookie);
-                sinkHelper.m_dwCookie = cookie;
+                m_ConnectionPoint.Advise(sinkHelper, out sinkHelper.m_dwCookie);
                 sinkHelper.m_DisconnectedServerDelegate = handler;
                 m_aEventSinkHelpers.Add(sinkHelper);
             }
@@ -169,9 +163,7 @@ namespace AlertDispatcherLib
             try {
                 if (m_ConnectionPoint == null) Init();
                 IAlertDispatcherEvents_SinkHelper sinkHelper = new IAlertDispatcherEvents_SinkHelper();
-                int cookie = 0;
-                m_ConnectionPoint.Advise(sinkHelper, out cookie);
-                sinkHelper.m_dwCookie = cookie;
+                m_ConnectionPoint.Advise(sinkHelper, out sinkHelper.m_dwCookie);
                 sinkHelper.m_MessageUpdateDelegate = handler;
                 m_aEventSinkHelpers.Add(sinkHelper);
             }
